@@ -138,7 +138,7 @@ Public Class AccessToRidoc
 			'//彩御蔵に明示的にログイン
 			If m_ridocCabinet Is Nothing Then
 				Try
-					Connect(serverUrl, userName, passWord, domainName)
+					If Not Connect(serverUrl, userName, passWord, domainName) Then Return 2
 				Catch ex As Exception
 					Return 2
 				End Try
@@ -237,7 +237,7 @@ Public Class AccessToRidoc
 			'//彩御蔵に明示的にログイン
 			If m_ridocCabinet Is Nothing Then
 				Try
-					Connect(serverUrl, userName, passWord, domainName)
+					If Not Connect(serverUrl, userName, passWord, domainName) Then Return 2
 				Catch ex As Exception
 					Return 2
 				End Try
