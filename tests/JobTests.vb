@@ -143,9 +143,10 @@ Public Class JobTests
 			Assert.Equal("content of s" & (2 * CInt(columns(2)) - 1) & ".pdf", File.ReadAllText(Path.Combine(m_saveDirectory, columns(3))))
 		Next
 
-		Dim insertLog As String = Directory.GetFiles(m_logDirectory, "insertSQL_*_1.SQL").Single()
+		' The two runs write their logs in the same second or in two seconds next to each other.
+		Dim insertLog As String = Directory.GetFiles(m_logDirectory, "insertSQL_*_1.SQL").Max()
 		Assert.Contains("INSERT INTO W_DOC_RIDOC_FILE(セッションID", File.ReadAllText(insertLog, Text.Encoding.GetEncoding("shift_jis")))
-		Assert.Single(Directory.GetFiles(m_logDirectory, "deleteSQL_*_1.SQL"))
+		Assert.NotEmpty(Directory.GetFiles(m_logDirectory, "deleteSQL_*_1.SQL"))
 	End Sub
 
 	<Theory>
