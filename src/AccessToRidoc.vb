@@ -170,7 +170,7 @@ Public Class AccessToRidoc
 
 						'//HashTable初期化用に指定されたノードレベルの最大ノード番号を取得
 						'//対象ファイルがフォルダの場合ここで初期化されるのは指定されたフォルダ配下のみ
-						getMaxNodeNo(sqlServer, sqlUser, sqlPassword, sqlDatabaseName, logDirectory)
+						If Not getMaxNodeNo(sqlServer, sqlUser, sqlPassword, sqlDatabaseName, logDirectory) Then Return 4
 					End If
 
 				End If
@@ -265,6 +265,7 @@ Public Class AccessToRidoc
 			Try
 				'//文書ID,セッションIDからRidoc上のPDFファイルを取得
 				nowDate = DateTime.Now
+				arrFILESQLData.Clear()
 				ridocDoc = m_ridocSystem.GetDocument(ridocID)
 				listSection = ridocDoc.GetSectionList()
 
@@ -278,11 +279,19 @@ Public Class AccessToRidoc
 						fileData.fileName = ridocSection.name.Trim & "_" & nowDate.ToString("yyyyMMddHHmmss") & ".pdf"
 						fileData.fileNo = fileNo
 						fileData.filePath = saveDirectory.Trim & "\" & fileData.fileName
+						'//同名のファイルがあればファイル番号を付ける
+						If File.Exists(fileData.filePath) Then
+							fileData.fileName = ridocSection.name.Trim & "_" & nowDate.ToString("yyyyMMddHHmmss") & "_" & fileNo.ToString & ".pdf"
+							fileData.filePath = saveDirectory.Trim & "\" & fileData.fileName
+						End If
 
 						' FileMode.Create overwrites any existing file at the same path.
 						Dim writeStrm As Stream = New FileStream(fileData.filePath, FileMode.Create, FileAccess.Write)
-						ridocDoc.ReadSectionData(ridocSection.sectionNo, RsnDocument.OPTION_PDF, writeStrm)
-						writeStrm.Close()
+						Try
+							ridocDoc.ReadSectionData(ridocSection.sectionNo, RsnDocument.OPTION_PDF, writeStrm)
+						Finally
+							writeStrm.Close()
+						End Try
 						writeStrm.Dispose()
 						writeStrm = Nothing
 
@@ -568,10 +577,10 @@ Public Class AccessToRidoc
 					Dim parentNodeNo As Integer = CType(key.Substring(5, 5), Integer)
 
 					' The conditions are joined with OR, so every existing child of each
-					' collected parent is removed and then reinserted. Parents with no
-					' collected children keep their rows.
+					' collected parent, with all rows below it, is removed and then
+					' reinserted. A parent outside those subtrees keeps its rows.
 					If firstFlg = True Then
-						sqlString = sqlString & " DELETE FROM W_DOC_RIDOC WHERE " & vbCrLf
+						sqlString = sqlString & " WITH T(ノードレベル,ノード番号) AS (SELECT ノードレベル,ノード番号 FROM W_DOC_RIDOC WHERE " & vbCrLf
 						firstFlg = False
 					Else
 						sqlString = sqlString & " OR "
@@ -586,6 +595,7 @@ Public Class AccessToRidoc
 						' The SQL is logged before it runs, so a failing statement still
 						' appears in the log. A second run within the same second overwrites
 						' these files.
+						sqlString = sqlString & " UNION ALL SELECT A.ノードレベル,A.ノード番号 FROM W_DOC_RIDOC A INNER JOIN T ON A.ノードレベル=T.ノードレベル+1 AND A.親ノード番号=T.ノード番号) DELETE FROM W_DOC_RIDOC WHERE EXISTS (SELECT * FROM T WHERE T.ノードレベル=W_DOC_RIDOC.ノードレベル AND T.ノード番号=W_DOC_RIDOC.ノード番号) " & vbCrLf
 						sqlLogWrite(sqlString, logDirectory & "\" & "deleteSQL_" & nowDate.ToString("yyyyMMddHHmmss") & "_" & SQLCount.ToString & ".SQL")
 						cmd.CommandText = sqlString
 						cmd.ExecuteNonQuery()
@@ -598,6 +608,7 @@ Public Class AccessToRidoc
 				' This flushes the last partial batch. It is skipped when the count ends
 				' exactly on a batch boundary.
 				If sqlString <> "" Then
+					sqlString = sqlString & " UNION ALL SELECT A.ノードレベル,A.ノード番号 FROM W_DOC_RIDOC A INNER JOIN T ON A.ノードレベル=T.ノードレベル+1 AND A.親ノード番号=T.ノード番号) DELETE FROM W_DOC_RIDOC WHERE EXISTS (SELECT * FROM T WHERE T.ノードレベル=W_DOC_RIDOC.ノードレベル AND T.ノード番号=W_DOC_RIDOC.ノード番号) " & vbCrLf
 					sqlLogWrite(sqlString, logDirectory & "\" & "deleteSQL_" & nowDate.ToString("yyyyMMddHHmmss") & "_" & SQLCount.ToString & ".SQL")
 					cmd.CommandText = sqlString
 					cmd.ExecuteNonQuery()

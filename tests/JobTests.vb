@@ -19,10 +19,10 @@ Public Class CabinetAndDatabase
 
 	Public Sub New()
 		AddDocument("A/D1", "N1", "Doc1", 1, "s1.pdf", "s2.txt", "s3.pdf")
-		Directory.CreateDirectory(Path.Combine(Cabinet, "A", "B"))
+		AddDocument("A/B/D5", "N5", "Doc5", 1, "w.pdf")
 		Directory.CreateDirectory(Path.Combine(Cabinet, "C"))
 		AddDocument("D2", "N2", "NoPdf", 1, "x.txt")
-		AddDocument("D3", "N3", "Draft", 0, "y.pdf")
+		AddDocument("D3", "N3", "Draft", 0, "y.pdf", "y.PDF")
 		AddDocument("D4", "N4", "Doc4", 1, "z.pdf")
 
 		Dim probe As New TcpListener(IPAddress.Loopback, 0)
@@ -118,14 +118,14 @@ Public Class JobTests
 	<Fact>
 	Public Sub Task0WithBlankIdWritesTheWholeCabinet()
 		Assert.Equal(0, RunMain("0", ""))
-		Assert.Equal(New String() {"1|1|0|1|A||A", "1|2|0|1|C||C", "1|3|0|0|N4|Doc4|D4", "2|1|1|1|B||A/B", "2|2|1|0|N1|Doc1|A/D1"}, DocRows())
+		Assert.Equal(New String() {"1|1|0|1|A||A", "1|2|0|1|C||C", "1|3|0|0|N4|Doc4|D4", "2|1|1|1|B||A/B", "2|2|1|0|N1|Doc1|A/D1", "3|1|1|0|N5|Doc5|A/B/D5"}, DocRows())
 	End Sub
 
 	<Fact>
 	Public Sub Task0WithFolderIdReplacesItsSubtreeNumberingAfterTheStoredMaximum()
 		Assert.Equal(0, RunMain("0", ""))
 		Assert.Equal(0, RunMain("0", "A", "1", "1"))
-		Assert.Equal(New String() {"1|1|0|1|A||A", "1|2|0|1|C||C", "1|3|0|0|N4|Doc4|D4", "2|3|1|1|B||A/B", "2|4|1|0|N1|Doc1|A/D1"}, DocRows())
+		Assert.Equal(New String() {"1|1|0|1|A||A", "1|2|0|1|C||C", "1|3|0|0|N4|Doc4|D4", "2|3|1|1|B||A/B", "2|4|1|0|N1|Doc1|A/D1", "3|2|3|0|N5|Doc5|A/B/D5"}, DocRows())
 	End Sub
 
 	<Fact>
@@ -138,7 +138,8 @@ Public Class JobTests
 		For Each row As String In rows
 			Dim columns() As String = row.Split("|"c)
 			Assert.Equal("S1|A/D1", columns(0) & "|" & columns(1))
-			Assert.Matches("^s" & (2 * CInt(columns(2)) - 1) & "_\d{14}\.pdf$", columns(3))
+			' A run in the same second as the one before finds the name taken and adds the file number.
+			Assert.Matches("^s" & (2 * CInt(columns(2)) - 1) & "_\d{14}(_" & columns(2) & ")?\.pdf$", columns(3))
 			Assert.Equal(m_saveDirectory & "\" & columns(3), columns(4))
 			Assert.Equal("content of s" & (2 * CInt(columns(2)) - 1) & ".pdf", File.ReadAllText(Path.Combine(m_saveDirectory, columns(3))))
 		Next
@@ -147,6 +148,14 @@ Public Class JobTests
 		Dim insertLog As String = Directory.GetFiles(m_logDirectory, "insertSQL_*_1.SQL").Max()
 		Assert.Contains("INSERT INTO W_DOC_RIDOC_FILE(セッションID", File.ReadAllText(insertLog, Text.Encoding.GetEncoding("shift_jis")))
 		Assert.NotEmpty(Directory.GetFiles(m_logDirectory, "deleteSQL_*_1.SQL"))
+
+		' Two PDF sections with one name are saved as two files.
+		Assert.Equal(0, RunMain("1", "D3"))
+		Dim contents As New List(Of String)
+		For Each name As String In m.Query("SELECT ファイル名 FROM W_DOC_RIDOC_FILE ORDER BY ファイル番号")
+			contents.Add(File.ReadAllText(Path.Combine(m_saveDirectory, name)))
+		Next
+		Assert.Equal(New String() {"content of y.PDF", "content of y.pdf"}, contents)
 	End Sub
 
 	<Theory>
@@ -162,6 +171,7 @@ Public Class JobTests
 		Assert.Equal(4, RunMain("1", "A/B"))
 		Assert.Equal(3, RunMain("1", "A/D1", saveDirectory:=""))
 		Assert.Equal(5, RunMain("0", "", sqlServer:="127.0.0.1,1"))
+		Assert.Equal(4, RunMain("0", "A", "1", "1", sqlServer:="127.0.0.1,1"))
 		Assert.Empty(DocRows())
 	End Sub
 
