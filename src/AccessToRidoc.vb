@@ -566,6 +566,8 @@ Public Class AccessToRidoc
 				' INSERT under SQL Server's 1000-row VALUES limit.
 				Dim dataCount As Integer = 1
 				Dim SQLCount As Integer = 1
+				' This closes each DELETE statement: the rows the keys match and every row below them.
+				Dim deleteBelow As String = " UNION ALL SELECT A.ノードレベル,A.ノード番号 FROM W_DOC_RIDOC A INNER JOIN T ON A.ノードレベル=T.ノードレベル+1 AND A.親ノード番号=T.ノード番号) DELETE FROM W_DOC_RIDOC WHERE EXISTS (SELECT * FROM T WHERE T.ノードレベル=W_DOC_RIDOC.ノードレベル AND T.ノード番号=W_DOC_RIDOC.ノード番号) "
 
 				'//まず最初に比較データを削除(更新データは一度すべて消して追加するため)
 				sqlString = ""
@@ -595,7 +597,7 @@ Public Class AccessToRidoc
 						' The SQL is logged before it runs, so a failing statement still
 						' appears in the log. A second run within the same second overwrites
 						' these files.
-						sqlString = sqlString & " UNION ALL SELECT A.ノードレベル,A.ノード番号 FROM W_DOC_RIDOC A INNER JOIN T ON A.ノードレベル=T.ノードレベル+1 AND A.親ノード番号=T.ノード番号) DELETE FROM W_DOC_RIDOC WHERE EXISTS (SELECT * FROM T WHERE T.ノードレベル=W_DOC_RIDOC.ノードレベル AND T.ノード番号=W_DOC_RIDOC.ノード番号) " & vbCrLf
+						sqlString = sqlString & deleteBelow & vbCrLf
 						sqlLogWrite(sqlString, logDirectory & "\" & "deleteSQL_" & nowDate.ToString("yyyyMMddHHmmss") & "_" & SQLCount.ToString & ".SQL")
 						cmd.CommandText = sqlString
 						cmd.ExecuteNonQuery()
@@ -608,7 +610,7 @@ Public Class AccessToRidoc
 				' This flushes the last partial batch. It is skipped when the count ends
 				' exactly on a batch boundary.
 				If sqlString <> "" Then
-					sqlString = sqlString & " UNION ALL SELECT A.ノードレベル,A.ノード番号 FROM W_DOC_RIDOC A INNER JOIN T ON A.ノードレベル=T.ノードレベル+1 AND A.親ノード番号=T.ノード番号) DELETE FROM W_DOC_RIDOC WHERE EXISTS (SELECT * FROM T WHERE T.ノードレベル=W_DOC_RIDOC.ノードレベル AND T.ノード番号=W_DOC_RIDOC.ノード番号) " & vbCrLf
+					sqlString = sqlString & deleteBelow & vbCrLf
 					sqlLogWrite(sqlString, logDirectory & "\" & "deleteSQL_" & nowDate.ToString("yyyyMMddHHmmss") & "_" & SQLCount.ToString & ".SQL")
 					cmd.CommandText = sqlString
 					cmd.ExecuteNonQuery()
