@@ -371,11 +371,11 @@ Public Class AccessToRidoc
 
 		' Nothing means the cabinet root.
 		If Not parentFolder Is Nothing Then
-			listFolder = CType(parentFolder, jp.co.ricoh.ridoc.smartnavi.model.RsnContainer).GetFolderList
-			listDoc = CType(parentFolder, jp.co.ricoh.ridoc.smartnavi.model.RsnContainer).GetDocumentList
+			listFolder = parentFolder.GetFolderList
+			listDoc = parentFolder.GetDocumentList
 		Else
-			listFolder = CType(m_ridocCabinet, jp.co.ricoh.ridoc.smartnavi.model.RsnContainer).GetFolderList
-			listDoc = CType(m_ridocCabinet, jp.co.ricoh.ridoc.smartnavi.model.RsnContainer).GetDocumentList
+			listFolder = m_ridocCabinet.GetFolderList
+			listDoc = m_ridocCabinet.GetDocumentList
 		End If
 
 
