@@ -789,7 +789,7 @@ Public Class AccessToRidoc
 					End If
 
 					sqlString = sqlString & " ( " & vbCrLf
-					sqlString = sqlString & "   '" & sqlEscape(sessionID.ToString) & "' , " & vbCrLf
+					sqlString = sqlString & "   '" & sqlEscape(sessionID) & "' , " & vbCrLf
 					sqlString = sqlString & "   '" & sqlEscape(fileData.ridocID) & "' , " & vbCrLf
 					sqlString = sqlString & "   " & fileData.fileNo.ToString & " , " & vbCrLf
 					sqlString = sqlString & "   '" & sqlEscape(fileData.fileName) & "' , " & vbCrLf
